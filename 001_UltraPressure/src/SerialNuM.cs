@@ -400,7 +400,7 @@ namespace UltraPressure
         /// </summary>
         public bool SetRegIsChange(int intValue)
         {
-            return setRegData(rIsChange, intValue, RegistryValueKind.String);
+            return setRegData(rIsChange, intValue.ToString(), RegistryValueKind.String);
         }
 
         /// <summary>
