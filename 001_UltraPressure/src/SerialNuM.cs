@@ -224,7 +224,6 @@ namespace UltraPressure
         /// </summary>
         public bool DelRegTree()
         {
-            bool ret = false;
             errMessage = null;
 
             try
@@ -235,8 +234,7 @@ namespace UltraPressure
             {
                 errMessage = ex.Message;
             }
-            ret = true;
-            return ret;
+            return true;
         }
         /// <summary>
         /// データタイプの取得
